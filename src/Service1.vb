@@ -155,6 +155,7 @@ Public Class Service1
             objThreadComm = Nothing
             m_ThreadList.Add(Nothing)
             Dim objClass As New TalriBex.Worker(0)
+            objClass.objService = Me
             objThreadComm = New System.Threading.Thread(AddressOf objClass.CheckDatabaseConnection)
             objThreadComm.IsBackground = True
             m_ThreadList(0) = objThreadComm

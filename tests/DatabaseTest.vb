@@ -1,0 +1,73 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+'Each test starts from the setup row with email, SMS and licence cleared, no instruments and no status log
+Public MustInherit Class DatabaseTest
+    Protected Shared strLogFile As String = Path.Combine(Path.GetDirectoryName(GetType(Worker).Assembly.Location), "ErrorLog.xml")
+
+    Public Sub New()
+        Sql("UPDATE ApplicationSetup SET EmailEnabled = @p0, SMSEnabled = @p0, ActivationKey = NULL, ActivationRequestKey = NULL", "N")
+        Sql("DELETE FROM Instrument")
+        File.Delete(strLogFile)
+    End Sub
+
+    Protected Shared Function Sql(ByVal strQuery As String, ParamArray args() As Object) As Object
+        Using conn As New MySqlConnection(strConnectionString.Replace("Provider=SQLOLEDB;", ""))
+            conn.Open()
+            Dim cmd As New MySqlCommand(strQuery, conn)
+            For i As Integer = 0 To args.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, args(i))
+            Next
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    'Waits until the status log holds the node, and returns it
+    Protected Shared Function WaitForNode(ByVal strNodeName As String, Optional ByVal intSeconds As Integer = 60) As XmlElement
+        Dim dtEnd As DateTime = Now.AddSeconds(intSeconds)
+        While Now < dtEnd
+            Thread.Sleep(200)
+            If File.Exists(strLogFile) Then
+                Dim xmlDoc As New XmlDocument
+                Try
+                    xmlDoc.Load(strLogFile)
+                Catch ex As Exception
+                    Continue While
+                End Try
+                If xmlDoc.DocumentElement.Item(strNodeName) IsNot Nothing Then Return xmlDoc.DocumentElement.Item(strNodeName)
+            End If
+        End While
+        Throw New TimeoutException(strNodeName & " not in the status log")
+    End Function
+
+    'Runs one pass of a worker on its own thread: returns its node once written, then ends the thread
+    Protected Shared Function RunPass(ByVal objWork As ThreadStart, ByVal strNodeName As String) As XmlElement
+        File.Delete(strLogFile)
+        Dim objThread As New Thread(objWork)
+        objThread.IsBackground = True
+        objThread.Start()
+        Try
+            Return WaitForNode(strNodeName)
+        Finally
+            objThread.Abort()
+        End Try
+    End Function
+End Class
+
+'Lets a test run the start sequence as the Service Control Manager does
+Public Class TestService
+    Inherits Service1
+
+    Public Sub StartService()
+        OnStart(Nothing)
+    End Sub
+
+    Public Sub StopService()
+        OnStop()
+    End Sub
+
+    Public Sub EndAllWorkers()
+        For Each objThread As Thread In m_ThreadList
+            If objThread IsNot Nothing Then objThread.Abort()
+        Next
+    End Sub
+End Class
