@@ -36,6 +36,36 @@ CREATE TABLE Instrument (
   LastCommunicationDateTime DATETIME NULL
 );
 
+DROP TABLE IF EXISTS Parameter;
+CREATE TABLE Parameter (
+  ParameterID INT AUTO_INCREMENT PRIMARY KEY,
+  InstrumentID INT NOT NULL,
+  ParameterName VARCHAR(100) NOT NULL,
+  Address INT NOT NULL,
+  LowLimit DOUBLE NOT NULL,
+  HighLimit DOUBLE NOT NULL,
+  Value DOUBLE NULL,
+  ValueDateTime DATETIME NULL,
+  WriteValue INT NULL
+);
+
+DROP TABLE IF EXISTS ParameterValue;
+CREATE TABLE ParameterValue (
+  ParameterValueID INT AUTO_INCREMENT PRIMARY KEY,
+  ParameterID INT NOT NULL,
+  Value DOUBLE NOT NULL,
+  ValueDateTime DATETIME NOT NULL
+);
+
+DROP TABLE IF EXISTS Alarm;
+CREATE TABLE Alarm (
+  AlarmID INT AUTO_INCREMENT PRIMARY KEY,
+  ParameterID INT NOT NULL,
+  Value DOUBLE NOT NULL,
+  AlarmDateTime DATETIME NOT NULL,
+  Acknowledged CHAR(1) NOT NULL DEFAULT 'N'
+);
+
 DELIMITER //
 CREATE OR REPLACE PROCEDURE ApplicationSetup_EmailCheck()
   SELECT CompanyName, SMTPAddress, SMTPEmailPort, SMTPEmail, SMTPUserName, SMTPPassword, SMTPAuthentication, SMTPEmailSSL
@@ -51,4 +81,23 @@ CREATE OR REPLACE PROCEDURE ApplicationSetup_UpdateActivationRequestKey(IN pActi
   UPDATE ApplicationSetup SET ActivationRequestKey = pActivationRequestKey //
 CREATE OR REPLACE PROCEDURE Instrument_List()
   SELECT InstrumentID, InstrumentName, IPAddress, DeviceID FROM Instrument ORDER BY InstrumentID //
+CREATE OR REPLACE PROCEDURE Instrument_UpdateCommunicationStatus(IN pInstrumentID INT, IN pCommunicationStatus VARCHAR(10))
+  UPDATE Instrument SET CommunicationStatus = pCommunicationStatus,
+    LastCommunicationDateTime = IF(pCommunicationStatus = 'ONLINE', NOW(), LastCommunicationDateTime)
+  WHERE InstrumentID = pInstrumentID //
+CREATE OR REPLACE PROCEDURE Parameter_List(IN pInstrumentID INT)
+  SELECT ParameterID, Address, WriteValue FROM Parameter WHERE InstrumentID = pInstrumentID ORDER BY ParameterID //
+CREATE OR REPLACE PROCEDURE Parameter_WriteDone(IN pParameterID INT)
+  UPDATE Parameter SET WriteValue = NULL WHERE ParameterID = pParameterID //
+CREATE OR REPLACE PROCEDURE ParameterValue_Insert(IN pParameterID INT, IN pValue DOUBLE, IN pValueDateTime DATETIME)
+BEGIN
+  INSERT INTO ParameterValue (ParameterID, Value, ValueDateTime) VALUES (pParameterID, pValue, pValueDateTime);
+  UPDATE Parameter SET Value = pValue, ValueDateTime = pValueDateTime WHERE ParameterID = pParameterID;
+END //
+-- An alarm for each value outside its limits, unless the parameter has one not yet acknowledged
+CREATE OR REPLACE PROCEDURE Alarm_Generate()
+  INSERT INTO Alarm (ParameterID, Value, AlarmDateTime)
+  SELECT p.ParameterID, p.Value, NOW() FROM Parameter p
+  WHERE (p.Value < p.LowLimit OR p.Value > p.HighLimit)
+    AND NOT EXISTS (SELECT 1 FROM Alarm a WHERE a.ParameterID = p.ParameterID AND a.Acknowledged = 'N') //
 DELIMITER ;

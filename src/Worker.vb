@@ -11,17 +11,35 @@ Public Class Worker
         intThreadIndex = intIndex
     End Sub
 
-    'Does the work at once, writes the node's status (or ERROR with the message), then sleeps, for ever
-    Private Sub RunForEver(ByVal strNodeName As String, ByVal intSleep As Integer, ByVal objWork As Func(Of String))
+    'Does the work at once on its own connection, writes the node's status (or ERROR with the message), then sleeps, for ever
+    Private Sub RunForEver(ByVal strNodeName As String, ByVal intSleep As Integer, ByVal objWork As Func(Of OleDbConnection, String))
         While True
+            Dim conn As New OleDbConnection(strConnectionString)
             Try
-                updateXmlFileErrorLog(strNodeName, Now.ToString("yyyy-MM-dd HH:mm:ss"), "", objWork())
+                conn.Open()
+                updateXmlFileErrorLog(strNodeName, Now.ToString("yyyy-MM-dd HH:mm:ss"), "", objWork(conn))
             Catch ex As Exception
                 updateXmlFileErrorLog(strNodeName, Now.ToString("yyyy-MM-dd HH:mm:ss"), ex.Message, "ERROR")
+            Finally
+                conn.Close()
             End Try
             Thread.Sleep(intSleep)
         End While
     End Sub
+
+    'A procedure call with its values as parameters
+    Private Function NewCommand(ByVal conn As OleDbConnection, ByVal strProcedure As String, ByVal ParamArray arrValues() As Object) As OleDbCommand
+        Dim myCommand As New OleDbCommand(("Execute " & strProcedure & " " & String.Join(", ", Array.ConvertAll(arrValues, Function(objValue) "?"))).Trim, conn)
+        For Each objValue As Object In arrValues
+            myCommand.Parameters.AddWithValue("?", objValue)
+        Next
+        Return myCommand
+    End Function
+
+    Private Function RunProcedure(ByVal conn As OleDbConnection, ByVal strProcedure As String) As String
+        NewCommand(conn, strProcedure).ExecuteNonQuery()
+        Return "OK"
+    End Function
 
     Public Sub CheckDatabaseConnection()
         Dim objConnection As New clsConnection
@@ -34,50 +52,86 @@ Public Class Worker
     End Sub
 
     Public Sub ActivationCheck()
-        RunForEver("ActivationCheck", 3600000, Function()
+        RunForEver("ActivationCheck", 3600000, Function(conn)
                                                    CheckActivationType(1)
                                                    Return If(blnActivated, "ACTIVATED", "NOT ACTIVATED")
                                                End Function)
     End Sub
 
     Public Sub UpdateCommunicationStatus()
-        RunForEver("UpdateCommunicationStatus", 10000, Function() "OK")
+        RunForEver("UpdateCommunicationStatus", 10000, AddressOf UpdateCommunicationStatusPass)
     End Sub
 
+    Private Function UpdateCommunicationStatusPass(ByVal conn As OleDbConnection) As String
+        For Each drInstrument As DataRow In dtInstrument.Rows
+            Dim objModBus As New clsModBusTCPIP
+            Dim strStatus As String = If(objModBus.InitializeConnection(drInstrument("IPAddress")), "ONLINE", "OFFLINE")
+            objModBus.socServer.Close()
+            NewCommand(conn, "Instrument_UpdateCommunicationStatus", drInstrument("InstrumentID"), strStatus).ExecuteNonQuery()
+        Next
+        Return "OK"
+    End Function
+
+    Public Sub ReadWriteValues()
+        RunForEver("ReadWriteValues", 10000, AddressOf ReadWriteValuesPass)
+    End Sub
+
+    Private Function ReadWriteValuesPass(ByVal conn As OleDbConnection) As String
+        If Not blnActivated Then Return "NOT ACTIVATED"
+        For Each drInstrument As DataRow In dtInstrument.Rows
+            Dim objModBus As New clsModBusTCPIP
+            If objModBus.InitializeConnection(drInstrument("IPAddress")) Then
+                Dim dtParameter As New DataTable
+                Dim MyDataAdapter As New OleDbDataAdapter(NewCommand(conn, "Parameter_List", drInstrument("InstrumentID")))
+                MyDataAdapter.Fill(dtParameter)
+                For Each drParameter As DataRow In dtParameter.Rows
+                    If Not IsDBNull(drParameter("WriteValue")) Then
+                        Dim intValue As Integer = drParameter("WriteValue")
+                        If objModBus.WriteRegister(drInstrument("DeviceID"), drParameter("Address"), 1, New Byte() {(intValue >> 8) And &HFF, intValue And &HFF}) Then
+                            NewCommand(conn, "Parameter_WriteDone", drParameter("ParameterID")).ExecuteNonQuery()
+                        End If
+                    End If
+                    Dim arrValue() As Long = objModBus.ReadRegister(drInstrument("DeviceID"), drParameter("Address"), 1)
+                    If blnReadResponse Then
+                        NewCommand(conn, "ParameterValue_Insert", drParameter("ParameterID"), arrValue(0), Now).ExecuteNonQuery()
+                    End If
+                Next
+            End If
+            objModBus.socServer.Close()
+        Next
+        Return "OK"
+    End Function
+
     Public Sub General()
-        RunForEver("General", 10000, Function() "OK")
+        RunForEver("General", 10000, Function(conn) RunProcedure(conn, "Alarm_Generate"))
     End Sub
 
     Public Sub MovingFile()
-        RunForEver("MovingFile", 10000, Function() "OK")
+        RunForEver("MovingFile", 10000, Function(conn) "OK")
     End Sub
 
     Public Sub ImportFiles()
-        RunForEver("ImportFiles", 10000, Function() "OK")
-    End Sub
-
-    Public Sub ReadWriteValues()
-        RunForEver("ReadWriteValues", 10000, Function() "OK")
+        RunForEver("ImportFiles", 10000, Function(conn) "OK")
     End Sub
 
     Public Sub AutoEmailGenerate()
-        RunForEver("AutoEmailGenerate", 10000, Function() "OK")
+        RunForEver("AutoEmailGenerate", 10000, Function(conn) "OK")
     End Sub
 
     Public Sub AutoSupervisorEmailGenerate()
-        RunForEver("AutoSupervisorEmailGenerate", 10000, Function() "OK")
+        RunForEver("AutoSupervisorEmailGenerate", 10000, Function(conn) "OK")
     End Sub
 
     Public Sub AutoEmailSend()
-        RunForEver("LastEmailSentDateTime", 10000, Function() "OK")
+        RunForEver("LastEmailSentDateTime", 10000, Function(conn) "OK")
     End Sub
 
     Public Sub AutoSMSGenerate()
-        RunForEver("AutoSMSGenerate", 10000, Function() "OK")
+        RunForEver("AutoSMSGenerate", 10000, Function(conn) "OK")
     End Sub
 
     Public Sub AutoSMSSend()
-        RunForEver("LastSMSSentDateTime", 10000, Function() "OK")
+        RunForEver("LastSMSSentDateTime", 10000, Function(conn) "OK")
     End Sub
 
     'ErrorLog.xml beside the exe: one element per node under <ErrorLog>, replaced on each call

@@ -252,7 +252,7 @@ Public Class clsModBusTCPIP
     Public Function GetRegisterValue(ByVal intFirstValue As Integer, ByVal intSecondValue As Integer) As Long
         Dim lngTargetValue As Long
         lngTargetValue = Convert.ToInt64(MakeString(Hex(intFirstValue)) & MakeString(Hex(intSecondValue)), 16).ToString
-        If lngTargetValue > 32768 Then
+        If lngTargetValue >= 32768 Then
             lngTargetValue = lngTargetValue - 65536
         End If
         Return lngTargetValue

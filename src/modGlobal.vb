@@ -78,7 +78,7 @@ Public Module modGlobal
     Public Sub initiateTotalNoOfInstrumentCNT()
         Dim conn As New OleDbConnection(strConnectionString)
         Try
-            Dim MyDataAdapter As New OleDbDataAdapter("Execute Instrument_List", conn)
+            Dim MyDataAdapter As New OleDbDataAdapter(New OleDbCommand("Execute Instrument_List", conn))
             dtInstrument = New DataTable
             MyDataAdapter.Fill(dtInstrument)
             intTotalNoOfInstrumentCNT = dtInstrument.Rows.Count

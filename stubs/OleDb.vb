@@ -71,8 +71,8 @@ Namespace Global.System.Data.OleDb
     Public Class OleDbDataAdapter
         Private objAdapter As MySqlDataAdapter
 
-        Public Sub New(ByVal strQuery As String, ByVal conn As OleDbConnection)
-            objAdapter = New MySqlDataAdapter(New OleDbCommand(strQuery, conn).objCommand)
+        Public Sub New(ByVal myCommand As OleDbCommand)
+            objAdapter = New MySqlDataAdapter(myCommand.objCommand)
         End Sub
 
         Public Function Fill(ByVal dt As DataTable) As Integer

@@ -6,7 +6,10 @@ Public MustInherit Class DatabaseTest
 
     Public Sub New()
         Sql("UPDATE ApplicationSetup SET EmailEnabled = @p0, SMSEnabled = @p0, ActivationKey = NULL, ActivationRequestKey = NULL", "N")
-        Sql("DELETE FROM Instrument")
+        For Each strTable As String In {"Instrument", "Parameter", "ParameterValue", "Alarm"}
+            Sql("DELETE FROM " & strTable)
+        Next
+        blnActivated = False
         File.Delete(strLogFile)
     End Sub
 
