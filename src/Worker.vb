@@ -107,12 +107,42 @@ Public Class Worker
     End Sub
 
     Public Sub MovingFile()
-        RunForEver("MovingFile", 10000, Function(conn) "OK")
+        RunForEver("MovingFile", 10000, AddressOf MovingFilePass)
     End Sub
 
+    Private Function MovingFilePass(ByVal conn As OleDbConnection) As String
+        Dim strFolder As String = Path.Combine(strImportedFileReadPath, "Imported")
+        Directory.CreateDirectory(strFolder)
+        For Each strFile As String In Directory.GetFiles(strImportedFileReadPath, "*.imported")
+            File.Move(strFile, Path.Combine(strFolder, Path.GetFileName(strFile)))
+        Next
+        Return "OK"
+    End Function
+
     Public Sub ImportFiles()
-        RunForEver("ImportFiles", 10000, Function(conn) "OK")
+        RunForEver("ImportFiles", 10000, AddressOf ImportFilesPass)
     End Sub
+
+    'Lines ParameterID,Value,yyyy-MM-dd HH:mm:ss; a line that does not parse is skipped and named in the error
+    Private Function ImportFilesPass(ByVal conn As OleDbConnection) As String
+        Dim strSkipped As String = ""
+        For Each strFile As String In Directory.GetFiles(strImportedFileReadPath, "*.csv")
+            For Each strLine As String In File.ReadAllLines(strFile)
+                Dim arrField() As String = strLine.Split(","c)
+                Dim intParameterID As Integer, dblValue As Double, dtValue As DateTime
+                If arrField.Length = 3 AndAlso Integer.TryParse(arrField(0), intParameterID) _
+                    AndAlso Double.TryParse(arrField(1), NumberStyles.Float, CultureInfo.InvariantCulture, dblValue) _
+                    AndAlso DateTime.TryParseExact(arrField(2), "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.None, dtValue) Then
+                    NewCommand(conn, "ParameterValue_Insert", intParameterID, dblValue, dtValue).ExecuteNonQuery()
+                Else
+                    strSkipped &= Path.GetFileName(strFile) & ": " & strLine & "; "
+                End If
+            Next
+            File.Move(strFile, Path.ChangeExtension(strFile, ".imported"))
+        Next
+        If strSkipped <> "" Then Throw New Exception("Lines not imported: " & strSkipped)
+        Return "OK"
+    End Function
 
     Public Sub AutoEmailGenerate()
         RunForEver("AutoEmailGenerate", 10000, Function(conn) "OK")
