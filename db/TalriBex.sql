@@ -1,70 +1,99 @@
 -- TalriBex database: tables and procedures (MariaDB dialect), with the one ApplicationSetup row.
-DROP TABLE IF EXISTS ApplicationSetup;
+DROP TABLE IF EXISTS ApplicationSetup, Instrument, Parameter, ParameterValue, Alarm, Users, EmailQueue, SMSQueue;
 CREATE TABLE ApplicationSetup (
-  CompanyName VARCHAR(100) NOT NULL DEFAULT '',
-  EmailEnabled CHAR(1) NOT NULL DEFAULT 'N',
-  SMTPAddress VARCHAR(100) NOT NULL DEFAULT '',
-  SMTPEmailPort INT NOT NULL DEFAULT 25,
-  SMTPEmail VARCHAR(100) NOT NULL DEFAULT '',
-  SMTPUserName VARCHAR(100) NOT NULL DEFAULT '',
-  SMTPPassword VARCHAR(200) NOT NULL DEFAULT '0',
-  SMTPAuthentication CHAR(1) NOT NULL DEFAULT 'N',
-  SMTPEmailSSL CHAR(1) NOT NULL DEFAULT 'N',
-  SupervisorEmailDelay INT NOT NULL DEFAULT 30,
-  SMSEnabled CHAR(1) NOT NULL DEFAULT 'N',
-  CommunicationPort VARCHAR(200) NOT NULL DEFAULT '',
-  BaudRate INT NOT NULL DEFAULT 9600,
-  Parity VARCHAR(10) NOT NULL DEFAULT 'None',
-  DataBits INT NOT NULL DEFAULT 8,
-  StopBits INT NOT NULL DEFAULT 1,
-  SMSOption VARCHAR(10) NOT NULL DEFAULT 'PDU',
-  SMSDelay INT NOT NULL DEFAULT 5,
-  ImportedFileReadPath VARCHAR(260) NOT NULL DEFAULT '',
-  ActivationKey VARCHAR(200) NULL,
-  ActivationRequestKey VARCHAR(200) NULL
+  CompanyName TEXT,
+  EmailEnabled CHAR(1),
+  SMTPAddress TEXT,
+  SMTPEmailPort INT,
+  SMTPEmail TEXT,
+  SMTPUserName TEXT,
+  SMTPPassword TEXT,
+  SMTPAuthentication CHAR(1),
+  SMTPEmailSSL CHAR(1),
+  SupervisorEmailDelay INT,
+  SMSEnabled CHAR(1),
+  CommunicationPort TEXT,
+  BaudRate INT,
+  Parity TEXT,
+  DataBits INT,
+  StopBits INT,
+  SMSOption TEXT,
+  SMSDelay INT,
+  ImportedFileReadPath TEXT,
+  ActivationKey TEXT,
+  ActivationRequestKey TEXT
 );
-INSERT INTO ApplicationSetup (CompanyName, SMTPAddress, SMTPEmailPort, SMTPEmail, CommunicationPort, ImportedFileReadPath)
-VALUES ('My Company', '127.0.0.1', 2525, 'alarms@localhost', '/tmp/talribex-modem.txt', '/tmp/talribex-import');
+INSERT INTO ApplicationSetup VALUES ('My Company', 'N', '127.0.0.1', 2525, 'alarms@localhost', '', '0', 'N', 'N', 30,
+  'N', '/tmp/talribex-modem.txt', 9600, 'None', 8, 1, 'PDU', 5, '/tmp/talribex-import', NULL, NULL);
 
-DROP TABLE IF EXISTS Instrument;
 CREATE TABLE Instrument (
   InstrumentID INT AUTO_INCREMENT PRIMARY KEY,
-  InstrumentName VARCHAR(100) NOT NULL,
-  IPAddress VARCHAR(50) NOT NULL,
-  DeviceID INT NOT NULL DEFAULT 1,
-  CommunicationStatus VARCHAR(10) NULL,
-  LastCommunicationDateTime DATETIME NULL
+  InstrumentName TEXT,
+  IPAddress TEXT,
+  DeviceID INT DEFAULT 1,
+  CommunicationStatus TEXT,
+  LastCommunicationDateTime DATETIME
 );
 
-DROP TABLE IF EXISTS Parameter;
 CREATE TABLE Parameter (
   ParameterID INT AUTO_INCREMENT PRIMARY KEY,
-  InstrumentID INT NOT NULL,
-  ParameterName VARCHAR(100) NOT NULL,
-  Address INT NOT NULL,
-  LowLimit DOUBLE NOT NULL,
-  HighLimit DOUBLE NOT NULL,
-  Value DOUBLE NULL,
-  ValueDateTime DATETIME NULL,
-  WriteValue INT NULL
+  InstrumentID INT,
+  ParameterName TEXT,
+  Address INT,
+  LowLimit DOUBLE,
+  HighLimit DOUBLE,
+  Value DOUBLE,
+  ValueDateTime DATETIME,
+  WriteValue INT
 );
 
-DROP TABLE IF EXISTS ParameterValue;
 CREATE TABLE ParameterValue (
   ParameterValueID INT AUTO_INCREMENT PRIMARY KEY,
-  ParameterID INT NOT NULL,
-  Value DOUBLE NOT NULL,
-  ValueDateTime DATETIME NOT NULL
+  ParameterID INT,
+  Value DOUBLE,
+  ValueDateTime DATETIME
 );
 
-DROP TABLE IF EXISTS Alarm;
 CREATE TABLE Alarm (
   AlarmID INT AUTO_INCREMENT PRIMARY KEY,
-  ParameterID INT NOT NULL,
-  Value DOUBLE NOT NULL,
-  AlarmDateTime DATETIME NOT NULL,
-  Acknowledged CHAR(1) NOT NULL DEFAULT 'N'
+  ParameterID INT,
+  Value DOUBLE,
+  AlarmDateTime DATETIME,
+  Acknowledged CHAR(1) DEFAULT 'N',
+  EmailGenerated CHAR(1) DEFAULT 'N',
+  SupervisorEmailGenerated CHAR(1) DEFAULT 'N',
+  SMSGenerated CHAR(1) DEFAULT 'N'
 );
+
+CREATE TABLE Users (
+  UserID INT AUTO_INCREMENT PRIMARY KEY,
+  UserName TEXT,
+  Email TEXT DEFAULT '',
+  MobileNo TEXT DEFAULT '',
+  IsSupervisor CHAR(1) DEFAULT 'N'
+);
+
+CREATE TABLE EmailQueue (
+  EmailQueueID INT AUTO_INCREMENT PRIMARY KEY,
+  Email TEXT,
+  Subject TEXT,
+  Body TEXT,
+  SentDateTime DATETIME
+);
+
+CREATE TABLE SMSQueue (
+  SMSQueueID INT AUTO_INCREMENT PRIMARY KEY,
+  MobileNo TEXT,
+  Message TEXT,
+  SentDateTime DATETIME
+);
+
+-- The texts of an alarm's email and SMS
+CREATE OR REPLACE VIEW AlarmMessage AS
+  SELECT a.*, CONCAT(s.CompanyName, ' alarm: ', i.InstrumentName, ' ', p.ParameterName, ' = ', a.Value,
+      ' outside ', p.LowLimit, ' to ', p.HighLimit, ' at ', a.AlarmDateTime) AS Message
+  FROM Alarm a JOIN Parameter p ON p.ParameterID = a.ParameterID
+    JOIN Instrument i ON i.InstrumentID = p.InstrumentID CROSS JOIN ApplicationSetup s;
 
 DELIMITER //
 CREATE OR REPLACE PROCEDURE ApplicationSetup_EmailCheck()
@@ -100,4 +129,36 @@ CREATE OR REPLACE PROCEDURE Alarm_Generate()
   SELECT p.ParameterID, p.Value, NOW() FROM Parameter p
   WHERE (p.Value < p.LowLimit OR p.Value > p.HighLimit)
     AND NOT EXISTS (SELECT 1 FROM Alarm a WHERE a.ParameterID = p.ParameterID AND a.Acknowledged = 'N') //
+-- Each generator marks the alarms it takes ('P'), queues their texts, then marks them done
+CREATE OR REPLACE PROCEDURE Alarm_EmailGenerate()
+BEGIN
+  UPDATE Alarm SET EmailGenerated = 'P' WHERE EmailGenerated = 'N';
+  INSERT INTO EmailQueue (Email, Subject, Body)
+    SELECT u.Email, m.Message, m.Message FROM AlarmMessage m JOIN Users u ON u.Email <> '' WHERE m.EmailGenerated = 'P';
+  UPDATE Alarm SET EmailGenerated = 'Y' WHERE EmailGenerated = 'P';
+END //
+CREATE OR REPLACE PROCEDURE Alarm_SupervisorEmailGenerate()
+BEGIN
+  UPDATE Alarm a, ApplicationSetup s SET a.SupervisorEmailGenerated = 'P'
+    WHERE a.SupervisorEmailGenerated = 'N' AND a.Acknowledged = 'N' AND a.AlarmDateTime <= NOW() - INTERVAL s.SupervisorEmailDelay MINUTE;
+  INSERT INTO EmailQueue (Email, Subject, Body)
+    SELECT u.Email, CONCAT('Unacknowledged: ', m.Message), m.Message FROM AlarmMessage m
+    JOIN Users u ON u.Email <> '' AND u.IsSupervisor = 'Y' WHERE m.SupervisorEmailGenerated = 'P';
+  UPDATE Alarm SET SupervisorEmailGenerated = 'Y' WHERE SupervisorEmailGenerated = 'P';
+END //
+CREATE OR REPLACE PROCEDURE Alarm_SMSGenerate()
+BEGIN
+  UPDATE Alarm SET SMSGenerated = 'P' WHERE SMSGenerated = 'N';
+  INSERT INTO SMSQueue (MobileNo, Message)
+    SELECT u.MobileNo, m.Message FROM AlarmMessage m JOIN Users u ON u.MobileNo <> '' WHERE m.SMSGenerated = 'P';
+  UPDATE Alarm SET SMSGenerated = 'Y' WHERE SMSGenerated = 'P';
+END //
+CREATE OR REPLACE PROCEDURE EmailQueue_Pending()
+  SELECT EmailQueueID, Email, Subject, Body FROM EmailQueue WHERE SentDateTime IS NULL //
+CREATE OR REPLACE PROCEDURE EmailQueue_Sent(IN pEmailQueueID INT)
+  UPDATE EmailQueue SET SentDateTime = NOW() WHERE EmailQueueID = pEmailQueueID //
+CREATE OR REPLACE PROCEDURE SMSQueue_Pending()
+  SELECT SMSQueueID, MobileNo, Message FROM SMSQueue WHERE SentDateTime IS NULL //
+CREATE OR REPLACE PROCEDURE SMSQueue_Sent(IN pSMSQueueID INT)
+  UPDATE SMSQueue SET SentDateTime = NOW() WHERE SMSQueueID = pSMSQueueID //
 DELIMITER ;

@@ -1,3 +1,5 @@
+Imports PDUConverter
+Imports GSMCommunication
 Imports System.Data.OleDb
 
 Public Class Worker
@@ -11,7 +13,7 @@ Public Class Worker
         intThreadIndex = intIndex
     End Sub
 
-    'Does the work at once on its own connection, writes the node's status (or ERROR with the message), then sleeps, for ever
+    'Each pass on its own connection, then the node's status or ERROR, then sleep
     Private Sub RunForEver(ByVal strNodeName As String, ByVal intSleep As Integer, ByVal objWork As Func(Of OleDbConnection, String))
         While True
             Dim conn As New OleDbConnection(strConnectionString)
@@ -29,15 +31,15 @@ Public Class Worker
 
     'A procedure call with its values as parameters
     Private Function NewCommand(ByVal conn As OleDbConnection, ByVal strProcedure As String, ByVal ParamArray arrValues() As Object) As OleDbCommand
-        Dim myCommand As New OleDbCommand(("Execute " & strProcedure & " " & String.Join(", ", Array.ConvertAll(arrValues, Function(objValue) "?"))).Trim, conn)
+        Dim myCommand As New OleDbCommand("Execute " & strProcedure & " " & String.Join(", ", Enumerable.Repeat("?", arrValues.Length)), conn)
         For Each objValue As Object In arrValues
             myCommand.Parameters.AddWithValue("?", objValue)
         Next
         Return myCommand
     End Function
 
-    Private Function RunProcedure(ByVal conn As OleDbConnection, ByVal strProcedure As String) As String
-        NewCommand(conn, strProcedure).ExecuteNonQuery()
+    Private Function RunProcedure(ByVal conn As OleDbConnection, ByVal strProcedure As String, ByVal ParamArray arrValues() As Object) As String
+        NewCommand(conn, strProcedure, arrValues).ExecuteNonQuery()
         Return "OK"
     End Function
 
@@ -67,7 +69,7 @@ Public Class Worker
             Dim objModBus As New clsModBusTCPIP
             Dim strStatus As String = If(objModBus.InitializeConnection(drInstrument("IPAddress")), "ONLINE", "OFFLINE")
             objModBus.socServer.Close()
-            NewCommand(conn, "Instrument_UpdateCommunicationStatus", drInstrument("InstrumentID"), strStatus).ExecuteNonQuery()
+            RunProcedure(conn, "Instrument_UpdateCommunicationStatus", drInstrument("InstrumentID"), strStatus)
         Next
         Return "OK"
     End Function
@@ -82,18 +84,17 @@ Public Class Worker
             Dim objModBus As New clsModBusTCPIP
             If objModBus.InitializeConnection(drInstrument("IPAddress")) Then
                 Dim dtParameter As New DataTable
-                Dim MyDataAdapter As New OleDbDataAdapter(NewCommand(conn, "Parameter_List", drInstrument("InstrumentID")))
-                MyDataAdapter.Fill(dtParameter)
+                Call New OleDbDataAdapter(NewCommand(conn, "Parameter_List", drInstrument("InstrumentID"))).Fill(dtParameter)
                 For Each drParameter As DataRow In dtParameter.Rows
                     If Not IsDBNull(drParameter("WriteValue")) Then
                         Dim intValue As Integer = drParameter("WriteValue")
                         If objModBus.WriteRegister(drInstrument("DeviceID"), drParameter("Address"), 1, New Byte() {(intValue >> 8) And &HFF, intValue And &HFF}) Then
-                            NewCommand(conn, "Parameter_WriteDone", drParameter("ParameterID")).ExecuteNonQuery()
+                            RunProcedure(conn, "Parameter_WriteDone", drParameter("ParameterID"))
                         End If
                     End If
                     Dim arrValue() As Long = objModBus.ReadRegister(drInstrument("DeviceID"), drParameter("Address"), 1)
                     If blnReadResponse Then
-                        NewCommand(conn, "ParameterValue_Insert", drParameter("ParameterID"), arrValue(0), Now).ExecuteNonQuery()
+                        RunProcedure(conn, "ParameterValue_Insert", drParameter("ParameterID"), arrValue(0), Now)
                     End If
                 Next
             End If
@@ -133,7 +134,7 @@ Public Class Worker
                 If arrField.Length = 3 AndAlso Integer.TryParse(arrField(0), intParameterID) _
                     AndAlso Double.TryParse(arrField(1), NumberStyles.Float, CultureInfo.InvariantCulture, dblValue) _
                     AndAlso DateTime.TryParseExact(arrField(2), "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.None, dtValue) Then
-                    NewCommand(conn, "ParameterValue_Insert", intParameterID, dblValue, dtValue).ExecuteNonQuery()
+                    RunProcedure(conn, "ParameterValue_Insert", intParameterID, dblValue, dtValue)
                 Else
                     strSkipped &= Path.GetFileName(strFile) & ": " & strLine & "; "
                 End If
@@ -145,24 +146,51 @@ Public Class Worker
     End Function
 
     Public Sub AutoEmailGenerate()
-        RunForEver("AutoEmailGenerate", 10000, Function(conn) "OK")
+        RunForEver("AutoEmailGenerate", 10000, Function(conn) RunProcedure(conn, "Alarm_EmailGenerate"))
     End Sub
 
     Public Sub AutoSupervisorEmailGenerate()
-        RunForEver("AutoSupervisorEmailGenerate", 10000, Function(conn) "OK")
+        RunForEver("AutoSupervisorEmailGenerate", 10000, Function(conn) RunProcedure(conn, "Alarm_SupervisorEmailGenerate"))
     End Sub
 
     Public Sub AutoEmailSend()
-        RunForEver("LastEmailSentDateTime", 10000, Function(conn) "OK")
+        RunForEver("LastEmailSentDateTime", 10000, AddressOf AutoEmailSendPass)
     End Sub
 
+    Private Function AutoEmailSendPass(ByVal conn As OleDbConnection) As String
+        Dim dtEmail As New DataTable
+        Call New OleDbDataAdapter(NewCommand(conn, "EmailQueue_Pending")).Fill(dtEmail)
+        Dim objSmtp As New SmtpClient(strSMTPAddress, intEmailPort)
+        objSmtp.EnableSsl = strSMTPSSL = "Y"
+        If strSMTPAuthentication = "Y" Then objSmtp.Credentials = New Net.NetworkCredential(strSMTPUserName, strSMTPPassword)
+        For Each drEmail As DataRow In dtEmail.Rows
+            objSmtp.Send(New MailMessage(New MailAddress(strSMTPEmaiAddress, strCompanyName), New MailAddress(drEmail("Email"))) With {.Subject = drEmail("Subject"), .Body = drEmail("Body")})
+            RunProcedure(conn, "EmailQueue_Sent", drEmail("EmailQueueID"))
+        Next
+        Return "OK"
+    End Function
+
     Public Sub AutoSMSGenerate()
-        RunForEver("AutoSMSGenerate", 10000, Function(conn) "OK")
+        RunForEver("AutoSMSGenerate", 10000, Function(conn) RunProcedure(conn, "Alarm_SMSGenerate"))
     End Sub
 
     Public Sub AutoSMSSend()
-        RunForEver("LastSMSSentDateTime", 10000, Function(conn) "OK")
+        RunForEver("LastSMSSentDateTime", 10000, AddressOf AutoSMSSendPass)
     End Sub
+
+    Private Function AutoSMSSendPass(ByVal conn As OleDbConnection) As String
+        Dim dtSMS As New DataTable
+        Call New OleDbDataAdapter(NewCommand(conn, "SMSQueue_Pending")).Fill(dtSMS)
+        For Each drSMS As DataRow In dtSMS.Rows
+            Dim objGsm As New GsmCommMain(strCommunicationPort, intBaudRate, 10000)
+            objGsm.Open()
+            objGsm.SendMessage(New SmsSubmitPdu(drSMS("Message"), drSMS("MobileNo"), ""))
+            objGsm.Close()
+            RunProcedure(conn, "SMSQueue_Sent", drSMS("SMSQueueID"))
+            Thread.Sleep(intSMSDelay * 1000)
+        Next
+        Return "OK"
+    End Function
 
     'ErrorLog.xml beside the exe: one element per node under <ErrorLog>, replaced on each call
     Public Sub updateXmlFileErrorLog(ByVal strNodeName As String, ByVal strDateTime As String, ByVal strError As String, ByVal strStatus As String)

@@ -76,14 +76,9 @@ Public Module modGlobal
     End Sub
 
     Public Sub initiateTotalNoOfInstrumentCNT()
-        Dim conn As New OleDbConnection(strConnectionString)
-        Try
-            Dim MyDataAdapter As New OleDbDataAdapter(New OleDbCommand("Execute Instrument_List", conn))
-            dtInstrument = New DataTable
-            MyDataAdapter.Fill(dtInstrument)
-            intTotalNoOfInstrumentCNT = dtInstrument.Rows.Count
-        Finally
-            conn.Close()
-        End Try
+        Dim dtList As New DataTable
+        Call New OleDbDataAdapter(New OleDbCommand("Execute Instrument_List", New OleDbConnection(strConnectionString))).Fill(dtList)
+        dtInstrument = dtList
+        intTotalNoOfInstrumentCNT = dtInstrument.Rows.Count
     End Sub
 End Module

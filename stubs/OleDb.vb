@@ -26,16 +26,13 @@ Namespace Global.System.Data.OleDb
 
         Public Sub New(ByVal strQuery As String, ByVal conn As OleDbConnection)
             objCommand = New MySqlCommand(Text.RegularExpressions.Regex.Replace(strQuery, "^\s*Execute\s+(\w+)\s*(.*)$", "CALL $1($2)"), conn.objConnection)
+            Parameters = objCommand.Parameters
         End Sub
 
         ' Always text: the procedures are called with CALL.
         Public Property CommandType As CommandType
 
-        Public ReadOnly Property Parameters As MySqlParameterCollection
-            Get
-                Return objCommand.Parameters
-            End Get
-        End Property
+        Public Parameters As MySqlParameterCollection
 
         Public Function ExecuteReader() As OleDbDataReader
             Return New OleDbDataReader(objCommand.ExecuteReader())

@@ -1,12 +1,12 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-'Each test starts from the setup row with email, SMS and licence cleared, no instruments and no status log
+'Each test starts from the setup row with email, SMS and licence cleared, empty tables and no status log
 Public MustInherit Class DatabaseTest
     Protected Shared strLogFile As String = Path.Combine(Path.GetDirectoryName(GetType(Worker).Assembly.Location), "ErrorLog.xml")
 
     Public Sub New()
         Sql("UPDATE ApplicationSetup SET EmailEnabled = @p0, SMSEnabled = @p0, ActivationKey = NULL, ActivationRequestKey = NULL", "N")
-        For Each strTable As String In {"Instrument", "Parameter", "ParameterValue", "Alarm"}
+        For Each strTable As String In {"Instrument", "Parameter", "ParameterValue", "Alarm", "Users", "EmailQueue", "SMSQueue"}
             Sql("DELETE FROM " & strTable)
         Next
         blnActivated = False
@@ -16,7 +16,7 @@ Public MustInherit Class DatabaseTest
     Protected Shared Function Sql(ByVal strQuery As String, ParamArray args() As Object) As Object
         Using conn As New MySqlConnection(strConnectionString.Replace("Provider=SQLOLEDB;", ""))
             conn.Open()
-            Dim cmd As New MySqlCommand(strQuery, conn)
+            Dim cmd As New MySqlCommand(strQuery & "; SELECT LAST_INSERT_ID()", conn)
             For i As Integer = 0 To args.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, args(i))
             Next
@@ -25,28 +25,23 @@ Public MustInherit Class DatabaseTest
     End Function
 
     'Waits until the status log holds the node, and returns it
-    Protected Shared Function WaitForNode(ByVal strNodeName As String, Optional ByVal intSeconds As Integer = 60) As XmlElement
-        Dim dtEnd As DateTime = Now.AddSeconds(intSeconds)
-        While Now < dtEnd
+    Protected Shared Function WaitForNode(ByVal strNodeName As String) As XmlElement
+        For i As Integer = 1 To 450
             Thread.Sleep(200)
-            If File.Exists(strLogFile) Then
+            Try
                 Dim xmlDoc As New XmlDocument
-                Try
-                    xmlDoc.Load(strLogFile)
-                Catch ex As Exception
-                    Continue While
-                End Try
+                xmlDoc.Load(strLogFile)
                 If xmlDoc.DocumentElement.Item(strNodeName) IsNot Nothing Then Return xmlDoc.DocumentElement.Item(strNodeName)
-            End If
-        End While
-        Throw New TimeoutException(strNodeName & " not in the status log")
+            Catch ex As Exception
+            End Try
+        Next
+        Throw New TimeoutException(strNodeName)
     End Function
 
-    'Runs one pass of a worker on its own thread: returns its node once written, then ends the thread
+    'Runs one pass of a worker on its own thread and returns its node
     Protected Shared Function RunPass(ByVal objWork As ThreadStart, ByVal strNodeName As String) As XmlElement
         File.Delete(strLogFile)
         Dim objThread As New Thread(objWork)
-        objThread.IsBackground = True
         objThread.Start()
         Try
             Return WaitForNode(strNodeName)
@@ -56,7 +51,7 @@ Public MustInherit Class DatabaseTest
     End Function
 End Class
 
-'Lets a test run the start sequence as the Service Control Manager does
+'Runs the start and stop sequences as the Service Control Manager does
 Public Class TestService
     Inherits Service1
 

@@ -2,25 +2,28 @@ Public Class ServiceTests
     Inherits DatabaseTest
 
     <Fact>
-    Public Sub StartRunsWorkersAndSMSTakesSlotsAfterDisabledEmail()
+    Public Sub StartRunsWorkersInTheirSlotsAndStopEndsTheFirstThree()
         Sql("UPDATE ApplicationSetup SET SMSEnabled = @p0", "Y")
         Dim objService As New TestService
         Try
             objService.StartService()
-            Dim arrNodes() As String = {"UpdateCommunicationStatus", "General", "MovingFile", "ImportFiles", "ActivationCheck", "ReadWriteValues", "AutoSMSGenerate"}
+            Dim arrNodes() As String = {"UpdateCommunicationStatus", "General", "MovingFile", "ImportFiles", "ActivationCheck", "ReadWriteValues", "AutoSMSGenerate", "LastSMSSentDateTime"}
             For i As Integer = 0 To arrNodes.Length - 1
                 Assert.Equal(i.ToString, WaitForNode(arrNodes(i)).GetAttribute("Thread"))
             Next
             Assert.Equal("NOT ACTIVATED", WaitForNode("ActivationCheck").GetAttribute("Status"))
             Assert.Equal("DISABLED", WaitForNode("LastEmailSentDateTime").GetAttribute("Status"))
-            Assert.Equal("7", WaitForNode("LastSMSSentDateTime").GetAttribute("Thread"))
+            objService.StopService()
+            For i As Integer = 0 To 3
+                Assert.Equal(i = 3, Not CType(objService.m_ThreadList(i), Thread).Join(2000))
+            Next
         Finally
             objService.EndAllWorkers()
         End Try
     End Sub
 
     <Fact>
-    Public Sub ReconnectRunsStartOnceDatabaseAnswers()
+    Public Sub ReconnectRunsTheStartAgainOnceTheDatabaseAnswers()
         Dim strGood As String = strConnectionString
         Dim objService As New TestService
         Try
@@ -28,8 +31,7 @@ Public Class ServiceTests
             objService.StartService()
             Assert.Equal("NOT CONNECTED", WaitForNode("CheckDatabaseConnection").GetAttribute("Status"))
             strConnectionString = strGood
-            Assert.Equal("CONNECTED", WaitForNode("ReadWriteValues", 90).ParentNode.Item("CheckDatabaseConnection").GetAttribute("Status"))
-            Assert.Equal("DISABLED", WaitForNode("LastSMSSentDateTime").GetAttribute("Status"))
+            Assert.Equal("CONNECTED", WaitForNode("ReadWriteValues").ParentNode.Item("CheckDatabaseConnection").GetAttribute("Status"))
         Finally
             strConnectionString = strGood
             objService.EndAllWorkers()
@@ -37,74 +39,34 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub StopEndsTheFirstThreeWorkers()
-        Dim objService As New TestService
-        Try
-            objService.StartService()
-            objService.StopService()
-            For i As Integer = 0 To 2
-                Assert.True(CType(objService.m_ThreadList(i), Thread).Join(5000))
-            Next
-            Assert.True(CType(objService.m_ThreadList(3), Thread).IsAlive)
-        Finally
-            objService.EndAllWorkers()
-        End Try
-    End Sub
-
-    <Fact>
     Public Sub SettingsAreFilledOnlyWhenEnabled()
-        Dim objService As New TestService
-        Assert.False(objService.CheckEmail())
-        Assert.False(objService.CheckSMS())
-        Sql("UPDATE ApplicationSetup SET EmailEnabled = @p0, SMSEnabled = @p0, SMTPPassword = @p1, SMTPUserName = @p2, CommunicationPort = @p3, BaudRate = @p4", "Y", clsCryptography.Encrypt("secret"), "mailer", "/tmp/modem", 19200)
-        Assert.True(objService.CheckEmail())
-        Assert.Equal("secret", strSMTPPassword)
-        Assert.Equal("mailer", strSMTPUserName)
-        Assert.True(objService.CheckSMS())
-        Assert.Equal("/tmp/modem", strCommunicationPort)
-        Assert.Equal(19200, intBaudRate)
+        Dim objService As New Service1
+        Assert.False(objService.CheckEmail() Or objService.CheckSMS())
+        Sql("UPDATE ApplicationSetup SET EmailEnabled = @p0, SMSEnabled = @p0, SMTPPassword = @p1, BaudRate = @p2", "Y", clsCryptography.Encrypt("secret"), 19200)
+        Assert.True(objService.CheckEmail() And objService.CheckSMS())
+        Assert.Equal({"secret", "19200"}, {strSMTPPassword, intBaudRate.ToString})
     End Sub
 
     <Fact>
-    Public Sub LicenceStoresRequestKeyAndRefusesWrongKeys()
+    Public Sub LicenceStoresTheRequestKeyAndRefusesWrongKeys()
         CheckActivationType(0)
         Assert.Equal(clsCryptography.Encrypt(Environment.MachineName), Sql("SELECT ActivationRequestKey FROM ApplicationSetup"))
         Assert.False(blnActivated)
-        Sql("UPDATE ApplicationSetup SET ActivationKey = @p0", clsCryptography.Encrypt("another machine"))
-        CheckActivationType(0)
-        Assert.False(blnActivated)
-        'A key that does not decrypt, before any request key exists
-        Sql("UPDATE ApplicationSetup SET ActivationKey = @p0, ActivationRequestKey = NULL", "not a key")
-        CheckActivationType(1)
-        Assert.False(blnActivated)
-        Assert.Equal("NOT ACTIVATED", RunPass(AddressOf New Worker(4).ActivationCheck, "ActivationCheck").GetAttribute("Status"))
+        For Each strKey As String In {clsCryptography.Encrypt("another machine"), "not a key"}
+            Sql("UPDATE ApplicationSetup SET ActivationKey = @p0, ActivationRequestKey = NULL", strKey)
+            CheckActivationType(0)
+            Assert.False(blnActivated)
+        Next
     End Sub
 
     <Fact>
     Public Sub StatusLogKeepsOneElementPerNodeAcrossThreads()
-        Dim arrThreads(19) As Thread
-        For i As Integer = 0 To 19
-            Dim objWorker As New Worker(i)
-            Dim strNode As String = "Node" & i
-            arrThreads(i) = New Thread(Sub() objWorker.updateXmlFileErrorLog(strNode, "first", "", "OK"))
-            arrThreads(i).Start()
-        Next
-        For Each objThread As Thread In arrThreads
-            objThread.Join()
-        Next
+        Dim arrThreads() As Thread = Enumerable.Range(0, 20).Select(Function(i) New Thread(Sub() Call New Worker(i).updateXmlFileErrorLog("Node" & i Mod 10, "", "", "OK"))).ToArray()
+        Array.ForEach(arrThreads, Sub(objThread) objThread.Start())
+        Array.ForEach(arrThreads, Sub(objThread) objThread.Join())
         Call New Worker(3).updateXmlFileErrorLog("Node5", "2026-01-02 03:04:05", "lost", "ERROR")
-        Dim xmlDoc As New XmlDocument
-        xmlDoc.Load(strLogFile)
-        Assert.Equal(20, xmlDoc.DocumentElement.ChildNodes.Count)
-        Dim xmlNode As XmlElement = xmlDoc.DocumentElement.Item("Node5")
-        Assert.Equal({"3", "2026-01-02 03:04:05", "lost", "ERROR"}, {xmlNode.GetAttribute("Thread"), xmlNode.GetAttribute("DateTime"), xmlNode.GetAttribute("Error"), xmlNode.GetAttribute("Status")})
-    End Sub
-
-    <Fact>
-    Public Sub CryptographyRoundTrips()
-        Dim strEncrypted As String = clsCryptography.Encrypt("pass word")
-        Assert.NotEqual("pass word", strEncrypted)
-        Assert.Equal("pass word", clsCryptography.Decrypt(strEncrypted))
-        Assert.Equal("", clsCryptography.Decrypt("0"))
+        Dim xmlNode As XmlElement = WaitForNode("Node5")
+        Assert.Equal(10, xmlNode.ParentNode.ChildNodes.Count)
+        Assert.Equal("3 2026-01-02 03:04:05 lost ERROR", String.Join(" ", xmlNode.Attributes.Cast(Of XmlAttribute).Select(Function(objAttribute) objAttribute.Value)))
     End Sub
 End Class

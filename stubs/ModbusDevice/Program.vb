@@ -1,7 +1,5 @@
-' Stand-in for a Modbus TCP I/O unit, the device the service talks to: listens on <IP>:502, keeps its
-' holding registers (register 1 first, initial values from the arguments) and answers function 3
-' (read holding registers) and function 16 (write multiple registers).
-' Usage: mono ModbusDevice.exe <IP> [value of register 1] [value of register 2] ...
+' Stand-in for a Modbus TCP I/O unit: listens on <IP>:502, holds registers 1, 2, ... (initial values
+' from the arguments) and answers functions 3 and 16. Usage: ModbusDevice.exe <IP> [value] [value] ...
 Public Module Program
     Public arrRegisters(65535) As Integer
 
@@ -23,7 +21,7 @@ Public Module Program
         End While
     End Sub
 
-    'Each request: MBAP header (transaction, protocol, length, unit), function, start address, count[, byte count, values]
+    'MBAP header (transaction, protocol, length, unit), function, address, count[, byte count, values]
     Private Sub Serve(ByVal objStream As NetworkStream)
         Dim arrHeader(7) As Byte
         While ReadAll(objStream, arrHeader)
