@@ -38,6 +38,11 @@ Public Class Worker
         Return myCommand
     End Function
 
+    Private Function ReadProcedure(ByVal conn As OleDbConnection, ByVal strProcedure As String, ByVal ParamArray arrValues() As Object) As DataTable
+        ReadProcedure = New DataTable
+        Call New OleDbDataAdapter(NewCommand(conn, strProcedure, arrValues)).Fill(ReadProcedure)
+    End Function
+
     Private Function RunProcedure(ByVal conn As OleDbConnection, ByVal strProcedure As String, ByVal ParamArray arrValues() As Object) As String
         NewCommand(conn, strProcedure, arrValues).ExecuteNonQuery()
         Return "OK"
@@ -83,9 +88,7 @@ Public Class Worker
         For Each drInstrument As DataRow In dtInstrument.Rows
             Dim objModBus As New clsModBusTCPIP
             If objModBus.InitializeConnection(drInstrument("IPAddress")) Then
-                Dim dtParameter As New DataTable
-                Call New OleDbDataAdapter(NewCommand(conn, "Parameter_List", drInstrument("InstrumentID"))).Fill(dtParameter)
-                For Each drParameter As DataRow In dtParameter.Rows
+                For Each drParameter As DataRow In ReadProcedure(conn, "Parameter_List", drInstrument("InstrumentID")).Rows
                     If Not IsDBNull(drParameter("WriteValue")) Then
                         Dim intValue As Integer = drParameter("WriteValue")
                         If objModBus.WriteRegister(drInstrument("DeviceID"), drParameter("Address"), 1, New Byte() {(intValue >> 8) And &HFF, intValue And &HFF}) Then
@@ -158,12 +161,10 @@ Public Class Worker
     End Sub
 
     Private Function AutoEmailSendPass(ByVal conn As OleDbConnection) As String
-        Dim dtEmail As New DataTable
-        Call New OleDbDataAdapter(NewCommand(conn, "EmailQueue_Pending")).Fill(dtEmail)
         Dim objSmtp As New SmtpClient(strSMTPAddress, intEmailPort)
         objSmtp.EnableSsl = strSMTPSSL = "Y"
         If strSMTPAuthentication = "Y" Then objSmtp.Credentials = New Net.NetworkCredential(strSMTPUserName, strSMTPPassword)
-        For Each drEmail As DataRow In dtEmail.Rows
+        For Each drEmail As DataRow In ReadProcedure(conn, "EmailQueue_Pending").Rows
             objSmtp.Send(New MailMessage(New MailAddress(strSMTPEmaiAddress, strCompanyName), New MailAddress(drEmail("Email"))) With {.Subject = drEmail("Subject"), .Body = drEmail("Body")})
             RunProcedure(conn, "EmailQueue_Sent", drEmail("EmailQueueID"))
         Next
@@ -179,9 +180,7 @@ Public Class Worker
     End Sub
 
     Private Function AutoSMSSendPass(ByVal conn As OleDbConnection) As String
-        Dim dtSMS As New DataTable
-        Call New OleDbDataAdapter(NewCommand(conn, "SMSQueue_Pending")).Fill(dtSMS)
-        For Each drSMS As DataRow In dtSMS.Rows
+        For Each drSMS As DataRow In ReadProcedure(conn, "SMSQueue_Pending").Rows
             Dim objGsm As New GsmCommMain(strCommunicationPort, intBaudRate, 10000)
             objGsm.Open()
             objGsm.SendMessage(New SmsSubmitPdu(drSMS("Message"), drSMS("MobileNo"), ""))
