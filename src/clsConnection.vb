@@ -6,6 +6,7 @@ Public Class clsConnection
         Try
             Dim objConnection As New OleDbConnection(strConnectionString)
             objConnection.Open()
+            objConnection.Close()
             Return True
         Catch ex As Exception
             Return False

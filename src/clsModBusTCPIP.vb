@@ -58,7 +58,7 @@ Public Class clsModBusTCPIP
                 Dim read_data() As Byte = New [Byte](write_data.Length - 2 + (intLength - 1) * 2) {}
                 Dim intRecv As Integer = socServer.Receive(read_data)
 
-                If read_data.Length > 0 Then
+                If intRecv = read_data.Length AndAlso read_data(7) = fctReadHoldingRegister Then
                     If Convert.ToInt64(read_data(6)) = intDeviceId Then
                         blnReadResponse = True
                     End If
@@ -108,7 +108,7 @@ Public Class clsModBusTCPIP
         '//On TCP/IP, this field has no significance. Typically used
         '//  with value = &HFF
 
-        data(6) = &H1 '//Represent device no. in ADAM 5000/TCP serial I/O unit.
+        data(6) = CByte(id) '//Represent device no. in ADAM 5000/TCP serial I/O unit.
 
         '//Modbus Function Code 1 Byte
         data(7) = [function]
@@ -119,7 +119,7 @@ Public Class clsModBusTCPIP
         '//For example: The reference number 40014 corresponds to Holding Register 
         '//address 0013 in the data field of a Modbus message.
 
-        Dim aryBytRefNumber() As Byte = BitConverter.GetBytes(IPAddress.HostToNetworkOrder(CShort(startAddress - 1)))
+        Dim aryBytRefNumber() As Byte = BitConverter.GetBytes(IPAddress.HostToNetworkOrder(CShort((startAddress + 32767) Mod 65536 - 32768)))
         data(8) = aryBytRefNumber(0)
         data(9) = aryBytRefNumber(1)
 
@@ -148,8 +148,8 @@ Public Class clsModBusTCPIP
             intRecv = socServer.Receive(read_data)
 
 
-            If read_data.Length = write_data.Length Then
-                If read_data(6) = write_data(6) Then
+            If intRecv = 12 Then
+                If read_data(7) = write_data(7) Then
                     Return True
                 Else
                     Return False
@@ -184,13 +184,13 @@ Public Class clsModBusTCPIP
         data(5) = len_byte(1)
 
         '//Unit Id 1 Byte
-        data(6) = &H1
+        data(6) = CByte(id)
 
         '//MODBUS function 1 Byte = 16 (write multiple register)
         data(7) = [function]
 
         '//add reference address (000)
-        Dim refNumberBytes() As Byte = BitConverter.GetBytes(IPAddress.HostToNetworkOrder(CShort(startAddress - 1)))
+        Dim refNumberBytes() As Byte = BitConverter.GetBytes(IPAddress.HostToNetworkOrder(CShort((startAddress + 32767) Mod 65536 - 32768)))
         data(8) = refNumberBytes(0)
         data(9) = refNumberBytes(1)
 

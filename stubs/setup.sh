@@ -1,6 +1,5 @@
 #!/usr/bin/env bash
-# Setup script: installs Mono, mono-service and MariaDB from Debian's packages, starts MariaDB on
-# this machine, creates the database TalriBex and its user, and loads db/TalriBex.sql.
+# Setup script: installs Mono and MariaDB, starts MariaDB and loads db/TalriBex.sql.
 set -e
 cd "$(dirname "$0")/.."
 if ! command -v mono-service >/dev/null || ! command -v mariadb >/dev/null; then

@@ -25,9 +25,10 @@ Public Class InstrumentTests
     Public Sub ReadWriteValuesStoresSignedValuesAndWritesPendingOnesOnlyWhenActivated()
         ModbusDevice.Program.arrRegisters(10) = -32768
         ModbusDevice.Program.arrRegisters(11) = 0
-        Dim intInstrumentID As Integer = Sql("INSERT INTO Instrument (InstrumentName, IPAddress) VALUES (@p0, @p0)", "127.0.0.1")
+        Dim intInstrumentID As Integer = Sql("INSERT INTO Instrument (InstrumentName, IPAddress, DeviceID) VALUES (@p0, @p0, @p1)", "127.0.0.1", 2)
         Dim intRead As Integer = AddParameter(intInstrumentID, 11, DBNull.Value)
         Dim intWrite As Integer = AddParameter(intInstrumentID, 12, 345)
+        AddParameter(intInstrumentID, 40001, 7)
         initiateTotalNoOfInstrumentCNT()
         Assert.Equal("NOT ACTIVATED", RunPass(AddressOf New Worker(5).ReadWriteValues, "ReadWriteValues").GetAttribute("Status"))
         Assert.Equal(0L, Sql("SELECT COUNT(*) FROM ParameterValue"))
@@ -38,6 +39,7 @@ Public Class InstrumentTests
         Assert.Equal(-32768.0, Sql("SELECT Value FROM Parameter WHERE ParameterID = @p0", intRead))
         Assert.Equal(345, ModbusDevice.Program.arrRegisters(11))
         Assert.Equal("345 ", Sql("SELECT CONCAT(v.Value, ' ', IFNULL(WriteValue, '')) FROM ParameterValue v JOIN Parameter USING (ParameterID) WHERE ParameterID = @p0", intWrite))
+        Assert.Equal("7 2", Sql("SELECT CONCAT(WriteValue, ' ', (SELECT COUNT(*) FROM ParameterValue)) FROM Parameter WHERE Address = @p0", 40001))
     End Sub
 
     <Fact>

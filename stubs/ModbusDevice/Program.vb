@@ -1,7 +1,7 @@
-' Stand-in for a Modbus TCP I/O unit: listens on <IP>:502, holds registers 1, 2, ... (initial values
-' from the arguments) and answers functions 3 and 16. Usage: ModbusDevice.exe <IP> [value] [value] ...
+' Stand-in for a Modbus TCP I/O unit: listens on <IP>:502, holds registers 1 to 1000 (initial values
+' from the arguments), answers functions 3 and 16, and exception 2 beyond them. Usage: ModbusDevice.exe <IP> [value] [value] ...
 Public Module Program
-    Public arrRegisters(65535) As Integer
+    Public arrRegisters(999) As Integer
 
     Sub Main(ByVal args() As String)
         For i As Integer = 1 To args.Length - 1
@@ -30,7 +30,9 @@ Public Module Program
             Dim intAddress As Integer = arrBody(0) * 256 + arrBody(1)
             Dim intCount As Integer = arrBody(2) * 256 + arrBody(3)
             Dim arrReply() As Byte
-            If arrHeader(7) = 3 Then
+            If intAddress + intCount > arrRegisters.Length Then
+                arrReply = {&H80, 2}
+            ElseIf arrHeader(7) = 3 Then
                 ReDim arrReply(1 + 2 * intCount)
                 arrReply(1) = 2 * intCount
                 For i As Integer = 0 To intCount - 1
@@ -45,7 +47,7 @@ Public Module Program
             Else
                 Continue While
             End If
-            arrReply(0) = arrHeader(7)
+            arrReply(0) = arrReply(0) Or arrHeader(7)
             Dim arrResponse(6 + arrReply.Length) As Byte
             Array.Copy(arrHeader, arrResponse, 4)
             arrResponse(5) = arrReply.Length + 1
