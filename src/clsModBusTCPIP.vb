@@ -44,11 +44,11 @@ Public Class clsModBusTCPIP
 
 
     Public Function ReadRegister(ByVal intDeviceId As Int64, ByVal intStartAddress As Int64, ByVal intLength As Int64) As Long()
-        Dim dblReceive() As Long
-        Dim dblConvert() As Long
-        Dim lngIncrement As Integer
-        Dim lngReceiveStart As Integer
-        dblReceive = Nothing
+        Dim lngReceive() As Long
+        Dim lngConvert() As Long
+        Dim intIncrement As Integer
+        Dim intReceiveStart As Integer
+        lngReceive = Nothing
         Try
             write_data = CreateReadHeader(intDeviceId, intStartAddress, intLength, fctReadHoldingRegister)
             socServer.ReceiveTimeout = 30000
@@ -64,18 +64,18 @@ Public Class clsModBusTCPIP
                     End If
                 End If
 
-                ReDim dblConvert((UBound(read_data, 1) - 8) / 2 - 1)
-                lngReceiveStart = 9
-                For lngIncrement = 0 To (UBound(read_data, 1) - 8) / 2 - 1
-                    dblConvert(lngIncrement) = GetRegisterValue(read_data(lngReceiveStart), read_data(lngReceiveStart + 1))
-                    lngReceiveStart = lngReceiveStart + 2
+                ReDim lngConvert((UBound(read_data, 1) - 8) / 2 - 1)
+                intReceiveStart = 9
+                For intIncrement = 0 To (UBound(read_data, 1) - 8) / 2 - 1
+                    lngConvert(intIncrement) = GetRegisterValue(read_data(intReceiveStart), read_data(intReceiveStart + 1))
+                    intReceiveStart = intReceiveStart + 2
                 Next
-                dblReceive = dblConvert
+                lngReceive = lngConvert
             Catch ex As Exception
             End Try
         Catch ex As Exception
         End Try
-        Return dblReceive
+        Return lngReceive
     End Function
 
     Private Function CreateReadHeader(ByVal id As Int64, ByVal startAddress As Int64, _
@@ -133,14 +133,14 @@ Public Class clsModBusTCPIP
     End Function
 
 
-    Public Function WriteRegister(ByVal intDeviceId As Int64, ByVal intStartAddress As Int64, ByVal intLength As Int64, ByVal dblValue() As Byte) As Boolean
+    Public Function WriteRegister(ByVal intDeviceId As Int64, ByVal intStartAddress As Int64, ByVal intLength As Int64, ByVal bytValue() As Byte) As Boolean
 
         Try
             Dim bytSend As Integer
             Dim read_data() As Byte
             Dim intRecv As Integer
-            Dim numBytes As Byte = Convert.ToByte(dblValue.Length)
-            write_data = CreateWriteHeader(intDeviceId, intStartAddress, intLength, numBytes, fctWriteMultipleRegister, dblValue)
+            Dim numBytes As Byte = Convert.ToByte(bytValue.Length)
+            write_data = CreateWriteHeader(intDeviceId, intStartAddress, intLength, numBytes, fctWriteMultipleRegister, bytValue)
             Thread.Sleep(500)
             bytSend = socServer.Send(write_data)
             Thread.Sleep(500)
