@@ -15,7 +15,7 @@ Public Class Service1
     Dim MyDataAdapter As OleDbDataAdapter
     Dim MyDataSet As DataSet
     Dim myReader As OleDbDataReader
-    Dim MyDataTabel As DataTable
+    Dim MyDataTable As DataTable
 
     'Temp database variable
     Dim connTemp As OleDbConnection
@@ -185,7 +185,7 @@ Public Class Service1
                 strSMTPAuthentication = myReader.Item("SMTPAuthentication")
                 strSMTPSSL = myReader.Item("SMTPEmailSSL")
                 strCompanyName = myReader.Item("CompanyName")
-                strSMTPEmaiAddress = myReader.Item("SMTPEmail")
+                strSMTPEmailAddress = myReader.Item("SMTPEmail")
                 strSMTPAddress = myReader.Item("SMTPAddress")
                 strSMTPUserName = myReader.Item("SMTPUserName")
                 ' The stored password is decrypted before use.

@@ -165,7 +165,7 @@ Public Class Worker
         objSmtp.EnableSsl = strSMTPSSL = "Y"
         If strSMTPAuthentication = "Y" Then objSmtp.Credentials = New Net.NetworkCredential(strSMTPUserName, strSMTPPassword)
         For Each drEmail As DataRow In ReadProcedure(conn, "EmailQueue_Pending").Rows
-            objSmtp.Send(New MailMessage(New MailAddress(strSMTPEmaiAddress, strCompanyName), New MailAddress(drEmail("Email"))) With {.Subject = drEmail("Subject"), .Body = drEmail("Body")})
+            objSmtp.Send(New MailMessage(New MailAddress(strSMTPEmailAddress, strCompanyName), New MailAddress(drEmail("Email"))) With {.Subject = drEmail("Subject"), .Body = drEmail("Body")})
             RunProcedure(conn, "EmailQueue_Sent", drEmail("EmailQueueID"))
         Next
         Return "OK"

@@ -7,7 +7,7 @@ Public Module modGlobal
     Public strSMTPAuthentication As String
     Public strSMTPSSL As String
     Public strCompanyName As String
-    Public strSMTPEmaiAddress As String
+    Public strSMTPEmailAddress As String
     Public strSMTPAddress As String
     Public strSMTPUserName As String
     Public strSMTPPassword As String
