@@ -31,8 +31,8 @@ Public Class clsModBusTCPIP
             socServer.ReceiveTimeout = 30000
             socServer.Send(write_data)
             Try
-                Dim read_data() As Byte = New [Byte](write_data.Length - 2 + (intLength - 1) * 2) {}
-                Dim intRecv As Integer = socServer.Receive(read_data)
+                Dim read_data() As Byte = New Byte(write_data.Length - 2 + (intLength - 1) * 2) {}
+                socServer.Receive(read_data)
                 bytReceive = read_data
             Catch ex As Exception
             End Try
@@ -55,11 +55,11 @@ Public Class clsModBusTCPIP
             socServer.Send(write_data)
             Try
                 blnReadResponse = False
-                Dim read_data() As Byte = New [Byte](write_data.Length - 2 + (intLength - 1) * 2) {}
+                Dim read_data() As Byte = New Byte(write_data.Length - 2 + (intLength - 1) * 2) {}
                 Dim intRecv As Integer = socServer.Receive(read_data)
 
                 If intRecv = read_data.Length AndAlso read_data(7) = fctReadHoldingRegister Then
-                    If Convert.ToInt64(read_data(6)) = intDeviceId Then
+                    If read_data(6) = intDeviceId Then
                         blnReadResponse = True
                     End If
                 End If
@@ -136,15 +136,14 @@ Public Class clsModBusTCPIP
     Public Function WriteRegister(ByVal intDeviceId As Int64, ByVal intStartAddress As Int64, ByVal intLength As Int64, ByVal bytValue() As Byte) As Boolean
 
         Try
-            Dim bytSend As Integer
             Dim read_data() As Byte
             Dim intRecv As Integer
             Dim numBytes As Byte = Convert.ToByte(bytValue.Length)
             write_data = CreateWriteHeader(intDeviceId, intStartAddress, intLength, numBytes, fctWriteMultipleRegister, bytValue)
             Thread.Sleep(500)
-            bytSend = socServer.Send(write_data)
+            socServer.Send(write_data)
             Thread.Sleep(500)
-            read_data = New [Byte](write_data.Length - 1) {}
+            read_data = New Byte(write_data.Length - 1) {}
             intRecv = socServer.Receive(read_data)
 
 
@@ -225,8 +224,7 @@ Public Class clsModBusTCPIP
 
             Dim result As IAsyncResult = socServer.BeginConnect(remoteEndPoint.Address, remoteEndPoint.Port, Nothing, Nothing)
 
-            Dim success As Boolean = result.AsyncWaitHandle.WaitOne(2000, True)
-            IsConnectionSuccessful = success
+            IsConnectionSuccessful = result.AsyncWaitHandle.WaitOne(2000, True)
 
 
             If socServer.Connected Then
@@ -251,7 +249,7 @@ Public Class clsModBusTCPIP
 
     Public Function GetRegisterValue(ByVal intFirstValue As Integer, ByVal intSecondValue As Integer) As Long
         Dim lngTargetValue As Long
-        lngTargetValue = Convert.ToInt64(MakeString(Hex(intFirstValue)) & MakeString(Hex(intSecondValue)), 16).ToString
+        lngTargetValue = Convert.ToInt64(MakeString(Hex(intFirstValue)) & MakeString(Hex(intSecondValue)), 16)
         If lngTargetValue >= 32768 Then
             lngTargetValue = lngTargetValue - 65536
         End If
